@@ -43,6 +43,10 @@ Public Class Firma
         ERacuni = New eRacuniComm.ERacuni("korisnik", "lozinka", ConnString, Podaci, Klijent, Glavna, Opcije)
     End Sub
 
+    Public Shared Function Polja(ByVal r As DataRow, ByVal ParamArray kolone() As String) As String
+        Return String.Join("|", kolone.Select(Function(k) r(k).ToString))
+    End Function
+
     ''' <summary>A row of ERacuni as the host's earlier work would have left it.</summary>
     Public Sub Upisi(ByVal vrsta As Integer, ByVal status As Integer, ByVal electronicID As String, ByVal obrada As DateTime, ByVal sender As String, ByVal primatelj As String)
         Using cn As New SQLiteConnection(ConnString)
