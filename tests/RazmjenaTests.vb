@@ -122,7 +122,7 @@ Public Class RazmjenaTests
         xml.DocumentElement.AppendChild(xml.CreateElement("ElectronicID")).InnerText = "9"
         CType(xml.GetElementsByTagName("cbc:EmbeddedDocumentBinaryObject")(0), XmlElement).RemoveAttribute("filename")
         Dim paket As New XmlDocument
-        paket.LoadXml("<ArrayOfInvoices><OutgoingInvoicesData xmlns:x=""urn:OutgoingInvoicesData"">" & xml.DocumentElement.OuterXml & "</OutgoingInvoicesData></ArrayOfInvoices>")
+        paket.LoadXml("<ArrayOfInvoices><OutgoingInvoicesData xmlns=""urn:eracuni:OutgoingInvoicesData"">" & xml.DocumentElement.OuterXml & "</OutgoingInvoicesData></ArrayOfInvoices>")
         kupac.ERacuni.ObradiPreuzimanjeDokumenata(paket)
         Assert.Equal(0, kupac.ERacuni.TablicaDokumenti.Rows.Count)
         Assert.False(Directory.Exists(Path.Combine(kupac.Podaci, "IN", "9")))
