@@ -1283,8 +1283,7 @@ Public Class ERacuni
                 End If
 
             Catch ex As Exception
-                ' transaction is still Nothing if Open or BeginTransaction threw.
-                transaction.Rollback()
+                If transaction IsNot Nothing Then transaction.Rollback()
                 MsgBox(ex.Message)
                 Return False
             Finally
