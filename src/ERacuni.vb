@@ -830,7 +830,7 @@ Public Class ERacuni
             ' PutDoRootDirektorija, "IN" and the ElectronicID.
             _row("FILE_NAME") = System.IO.Path.GetFileName(_row("FILE_NAME").ToString)
             If Not Me.DodajRedakRacun(_row) Then Exit Function
-            If _row("DATUM_RACUNA").ToString.Length > 0 Then _row("DatumDokumenta") = DajDatumDokumenta(_row("DATUM_RACUNA").ToString, _row("VRIJEME_RACUNA").ToString)
+            If _row("DATUM_RACUNA").ToString.Length > 0 Then _row("DatumDokumenta") = If(DajDatumDokumenta(_row("DATUM_RACUNA").ToString, _row("VRIJEME_RACUNA").ToString), DBNull.Value)
             _TablicaDokumenti.Rows.Add(_row)
 
         Catch ex As Exception
@@ -975,7 +975,7 @@ Public Class ERacuni
                 End If
 
                 If Not Me.DodajRedakRacun(red) Then Exit Function
-                If red("DATUM_RACUNA").ToString.Length > 0 Then red("DatumDokumenta") = DajDatumDokumenta(red("DATUM_RACUNA").ToString, red("VRIJEME_RACUNA").ToString)
+                If red("DATUM_RACUNA").ToString.Length > 0 Then red("DatumDokumenta") = If(DajDatumDokumenta(red("DATUM_RACUNA").ToString, red("VRIJEME_RACUNA").ToString), DBNull.Value)
                 _TablicaDokumenti.Rows.Add(red)
             End If
         Catch ex As Exception
