@@ -147,7 +147,7 @@ Module Module1
             Case ".ppsx"
                 _MimeType &= "mimeCode=""application/vnd.openxmlformats-officedocument.presentationml.slideshow"" "
             Case ".ppt"
-                _MimeType &= "mimeCode=""application/vnd.ms-powerpointtd"" "
+                _MimeType &= "mimeCode=""application/vnd.ms-powerpoint"" "
             Case ".pptx"
                 _MimeType &= "mimeCode=""application/vnd.openxmlformats-officedocument.presentationml.presentation"" "
             Case ".ps"
