@@ -223,6 +223,8 @@ Public Class ERacuniSlanjeRacuna
             ' message.
             If strXml.Length > 0 Then
                 'Nacinimo XML file
+                ' A reply left by an earlier send is deleted first, so only this send's reply is read.
+                If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml") Then File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml")
                 If NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") = True Then
 
                     Dim z As New Process
@@ -249,6 +251,7 @@ Public Class ERacuniSlanjeRacuna
                         Do
                         Loop Until z.HasExited
                     End With
+                    z.Dispose()
                 End If
 
 
@@ -310,6 +313,8 @@ Public Class ERacuniSlanjeRacuna
 
             If strXml.Length > 0 Then
                 'Nacinimo XML file
+                ' A reply left by an earlier send is deleted first, so only this send's reply is read.
+                If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml") Then File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml")
                 If NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") = True Then
 
                     Dim z As New Process
@@ -331,6 +336,7 @@ Public Class ERacuniSlanjeRacuna
                         Do
                         Loop Until z.HasExited
                     End With
+                    z.Dispose()
                 End If
 
                 If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml") Then
