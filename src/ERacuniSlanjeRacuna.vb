@@ -223,9 +223,9 @@ Public Class ERacuniSlanjeRacuna
             ' message.
             If strXml.Length > 0 Then
                 'Nacinimo XML file
-                ' A reply left by an earlier send is deleted first, so only this send's reply is read.
-                If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml") Then File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml")
-                If NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") = True Then
+                ' The client's folder is cleared first, so a reply left by an earlier send is never
+                ' read as this one's. If that fails, nothing is sent.
+                If eRacunBaza.OcistiEDirektorij() AndAlso NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") = True Then
 
                     Dim z As New Process
                     Dim strArguments As String
@@ -313,9 +313,9 @@ Public Class ERacuniSlanjeRacuna
 
             If strXml.Length > 0 Then
                 'Nacinimo XML file
-                ' A reply left by an earlier send is deleted first, so only this send's reply is read.
-                If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml") Then File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml")
-                If NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") = True Then
+                ' The client's folder is cleared first, so a reply left by an earlier send is never
+                ' read as this one's. If that fails, nothing is sent.
+                If eRacunBaza.OcistiEDirektorij() AndAlso NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") = True Then
 
                     Dim z As New Process
                     Dim strArguments As String
