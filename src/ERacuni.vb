@@ -479,7 +479,7 @@ Public Class ERacuni
             .Columns.Add("ID", GetType(System.Int32))
             .Columns.Add("Naziv", GetType(System.String))
             .Rows.Add(-1, "Svi dokumenti") 'sve status prikazi sve
-            .Rows.Add(10, "U pripremi") ' faza 2 -> ERacuni
+            .Rows.Add(10, "U pripremi")
             .Rows.Add(30, "Poslan") 'Na serveru neka primateljica preuzme račun
             .Rows.Add(40, "Dostavljen") 'Račun je preuzela primateljica na svoj server
             .Rows.Add(45, "Ispisan")
@@ -563,7 +563,6 @@ Public Class ERacuni
         ' DokumentOdgovor is left as it was and PreuzeoDokumente stays False.
         If OcistiEDirektorij() Then
             Dim pProcess As New Process
-            '1.create a new process
             With pProcess.StartInfo
                 Dim params As String
                 params = "-method getstatus "
@@ -620,7 +619,6 @@ Public Class ERacuni
         _eUserOIB = m_eoib
         If OcistiEDirektorij() Then
             Dim pProcess As New Process
-            '1.create a new process
             With pProcess.StartInfo
                 Dim params As String
                 params = "-method receive "
@@ -779,10 +777,8 @@ Public Class ERacuni
         Try
 
 
-            '1. Provjeri postoji li već taj dokument u bazi - bez elektronskog ID-a nije račun
             _row = _TablicaDokumenti.NewRow
 
-            ' 1. uzmi sve podatke iz priloženog dokumenta
             Dim GeneralDocument As String = "GeneralDocument"
             ' The payload is under GeneralDocument or ResponseDocument. If neither is present, a
             ' message is shown and the lookups below throw, so no row is written.
@@ -792,7 +788,6 @@ Public Class ERacuni
                     MsgBox("Nova vrsta")
                 End If
             End If
-            '2. Čitaj sadržaj dokumenta
             _row("IDDokument") = -1
             _row("VrstaDokumenta") = -2
             _row("StatusDokumenta") = 40
@@ -897,10 +892,8 @@ Public Class ERacuni
         Try
 
 
-            '1. Provjeri postoji li već taj dokument u bazi - bez elektronskog ID-a nije račun
             red = _TablicaDokumenti.NewRow
 
-            ' 1. uzmi sve podatke iz priloženog dokumenta
             Dim GeneralDocument As String = "OutgoingInvoicesData"
             If Not xmlNode.InnerXml.Contains(GeneralDocument) Then
                 GeneralDocument = "ResponseDocument"
@@ -908,7 +901,6 @@ Public Class ERacuni
                     MsgBox("Nova vrsta")
                 End If
             End If
-            '2. Čitaj sadržaj dokumenta
             red("IDDokument") = -1
             red("VrstaDokumenta") = -2
             red("StatusDokumenta") = 40
