@@ -67,7 +67,7 @@ Public Class ERacuni
     End Property
 
     Private _ConnString As String
-    Private Property COnnString() As String
+    Private Property ConnString() As String
         Get
             Return _ConnString
         End Get
@@ -948,13 +948,13 @@ Public Class ERacuni
                 If xmlNodeAtt.ParentNode.ChildNodes.Count > 1 Then
 
                     System.IO.Directory.CreateDirectory(PutDoRootDirektorija & "\IN\" & red("ElectronicID").ToString & "\ATT")
-                    For _PDF_so_nema = 1 To xmlNodeAtt.ParentNode.ChildNodes.Count - 1
-                        _file_name = DajFileName(xmlNodeAtt.ParentNode.ChildNodes(_PDF_so_nema))
+                    For _rbr_privitka = 1 To xmlNodeAtt.ParentNode.ChildNodes.Count - 1
+                        _file_name = DajFileName(xmlNodeAtt.ParentNode.ChildNodes(_rbr_privitka))
                         If _file_name.Length > 0 Then
                             _file_name = provjeriFIleName(PutDoRootDirektorija & "\IN\" & red("ElectronicID").ToString & "\ATT\" & _file_name.Replace("/", "_").Replace("\", "_").Replace(":", "_").Replace("""", "_").Replace("|", "_").Replace("?", "_").Replace("*", "_"))
                             ' Privitci lists the saved names separated by ";". An attachment that
                             ' fails to save is left out of the list.
-                            If NapraviDatoteku(xmlNodeAtt.ParentNode.ChildNodes(_PDF_so_nema)("cac:Attachment").FirstChild.InnerText, _file_name) Then
+                            If NapraviDatoteku(xmlNodeAtt.ParentNode.ChildNodes(_rbr_privitka)("cac:Attachment").FirstChild.InnerText, _file_name) Then
                                 If _privitci_list.Length > 0 Then
                                     _privitci_list = _privitci_list & ";" & System.IO.Path.GetFileName(_file_name)
                                 Else
@@ -962,7 +962,7 @@ Public Class ERacuni
                                 End If
                             End If
                         End If
-                    Next _PDF_so_nema
+                    Next _rbr_privitka
                     red("Privitci") = _privitci_list
                 End If
 

@@ -227,9 +227,9 @@ Public Class ERacuniSlanjeRacuna
                 ' read as this one's. If that fails, nothing is sent.
                 If eRacunBaza.OcistiEDirektorij() AndAlso NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") = True Then
 
-                    Dim z As New Process
+                    Dim pProcess As New Process
                     Dim strArguments As String
-                    With z.StartInfo
+                    With pProcess.StartInfo
                         strArguments = "-method send "
                         strArguments &= "-id " & eRacunBaza.eUserName & " "
                         strArguments &= "-pass " & eRacunBaza.ePassword & " "
@@ -247,11 +247,11 @@ Public Class ERacuniSlanjeRacuna
 
                         ' The tool writes response.xml into the output folder, so its exit is
                         ' awaited before that file is read.
-                        z.Start()
+                        pProcess.Start()
                         Do
-                        Loop Until z.HasExited
+                        Loop Until pProcess.HasExited
                     End With
-                    z.Dispose()
+                    pProcess.Dispose()
                 End If
 
 
@@ -317,9 +317,9 @@ Public Class ERacuniSlanjeRacuna
                 ' read as this one's. If that fails, nothing is sent.
                 If eRacunBaza.OcistiEDirektorij() AndAlso NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") = True Then
 
-                    Dim z As New Process
+                    Dim pProcess As New Process
                     Dim strArguments As String
-                    With z.StartInfo
+                    With pProcess.StartInfo
                         strArguments = "-method send "
                         strArguments &= "-id " & eRacunBaza.eUserName & " "
                         strArguments &= "-pass " & eRacunBaza.ePassword & " "
@@ -332,11 +332,11 @@ Public Class ERacuniSlanjeRacuna
                         .FileName = eRacunBaza.eRacuniExePath
                         .UseShellExecute = True
 
-                        z.Start()
+                        pProcess.Start()
                         Do
-                        Loop Until z.HasExited
+                        Loop Until pProcess.HasExited
                     End With
-                    z.Dispose()
+                    pProcess.Dispose()
                 End If
 
                 If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml") Then
@@ -427,8 +427,8 @@ Public Class ERacuniSlanjeRacuna
                     .AddWithValue("@DatumObrade", DatumObrade)
                     .AddWithValue("@Privitci", _privitci)
                 End With
-                Dim Obj As Object = cmd.ExecuteScalar
-                If Not Obj Is Nothing AndAlso Not Obj.Equals(DBNull.Value) Then
+                Dim lastID As Object = cmd.ExecuteScalar
+                If Not lastID Is Nothing AndAlso Not lastID.Equals(DBNull.Value) Then
 
                     'citamo upravo dodani redak u tablicu es racuna i unosimo da se osvjezi tablica prikaza u browseru, jer je nekad poziva prije nego sto ovo traje cak i 4 sekunde
 
@@ -448,7 +448,7 @@ Public Class ERacuniSlanjeRacuna
                             nr = eRacunBaza.TablicaDokumenti.NewRow
                         End If
 
-                        nr.Item("ID") = Obj
+                        nr.Item("ID") = lastID
                         nr.Item("IDDokument") = ID_Referenca_Dokument
                         nr.Item("VrstaDokumenta") = Vrsta
                         nr.Item("StatusDokumenta") = StatusDokument

@@ -12,12 +12,12 @@ Module Module1
     Public kGlavna As Baza.Glavna
 
 
-    Public Function FormatXml(nesto As String) As String
+    Public Function FormatXml(tekst As String) As String
         ' these characters are invalid in xml and have to be escaped.
-        If IsNothing(nesto) = False Then
+        If IsNothing(tekst) = False Then
             ' & must be replaced first; otherwise the & in entities added by later replacements
             ' would be escaped again, e.g. "<" would become "&amp;lt;".
-            FormatXml = nesto.Replace("&", "&amp;") _
+            FormatXml = tekst.Replace("&", "&amp;") _
                 .Replace("<", "&lt;") _
                 .Replace(">", "&gt;") _
                 .Replace("""", "&quot;")
@@ -81,8 +81,8 @@ Module Module1
         Dim _MimeType As String = String.Empty
 
         ' FileInfo throws on a Nothing, empty or malformed path, before any mapping is attempted.
-        Dim _x As New FileInfo(file_name)
-        Dim _fileExtension As String = _x.Extension.Replace(".", "").ToLower()
+        Dim _file_info As New FileInfo(file_name)
+        Dim _fileExtension As String = _file_info.Extension.Replace(".", "").ToLower()
 
 
         ' The extension is lowercased and its dot is stripped and re-added, so ".PDF" and ".pdf"
