@@ -768,7 +768,6 @@ Public Class ERacuni
     End Sub
 
     Public Function ObradiOutgoingDocumentsData(ByVal xmlNode As XmlNode) As Boolean
-        Dim OK As Boolean
         Dim _row As DataRow = Nothing
         ' A document that is already in the loaded list is skipped. This lookup runs outside the
         ' Try, so a node without Receipt/ElectronicID throws to the caller.
@@ -831,7 +830,7 @@ Public Class ERacuni
         Catch ex As Exception
 
         End Try
-        Return OK
+        Return False
     End Function
 
     ''' <summary>
@@ -883,7 +882,6 @@ Public Class ERacuni
     Private xmlNodeAtt As XmlNode
 
     Public Function ObradiOutgoingInvoicesData(ByVal xmlNode As XmlNode) As Boolean
-        Dim OK As Boolean
         Dim red As DataRow = Nothing
         ' Same duplicate check as in ObradiOutgoingDocumentsData, keyed by
         ' OutgoingInvoice/ElectronicID.
@@ -972,7 +970,7 @@ Public Class ERacuni
             End If
         Catch ex As Exception
         End Try
-        Return OK
+        Return False
     End Function
 
 
@@ -1408,21 +1406,18 @@ Public Class ERacuni
     End Sub
 
     ''' <summary>
-    ''' Because OK is True, "OK = False" evaluates to False and "OK = True" to True. The result is
     ''' False when OIB, Mail, Adresa, Mjesto or Posta is empty, and True for a complete partner or a
     ''' Nothing row.
     ''' </summary>
     Public Function ProvijeraERacuniPartner(ByVal redak As DataRow) As Boolean
-        Dim OK As Boolean = True
-
         If Not redak Is Nothing Then
             If redak("OIB").ToString.Length = 0 OrElse redak("Mail").ToString.Length = 0 OrElse redak("Adresa").ToString.Length = 0 OrElse redak("Mjesto").ToString.Length = 0 OrElse redak("Posta").ToString.Length = 0 Then
-                Return OK = False
+                Return False
             Else
-                Return OK = True
+                Return True
             End If
         Else
-            Return OK = True
+            Return True
         End If
     End Function
 
@@ -1431,16 +1426,14 @@ Public Class ERacuni
     ''' Nothing row.
     ''' </summary>
     Public Function ProvijeraERacuniMozeStatus(ByVal redak As DataRow) As Boolean
-        Dim OK As Boolean = True
-
         If Not redak Is Nothing Then
             If redak("ElectronicID").ToString.Length > 0 Then
-                Return OK = False
+                Return False
             Else
-                Return OK = True
+                Return True
             End If
         Else
-            Return OK = True
+            Return True
         End If
     End Function
 
@@ -1449,23 +1442,19 @@ Public Class ERacuni
     ''' used. The result is always True.
     ''' </summary>
     Public Function EDokumentPopuniMjeru(ByVal RedakArtikal As DataRow, ByVal NazivMjera As String) As Boolean
-        Dim OK As Boolean = True
-
-
         ' Single quotes are doubled so that a name containing ' still works in the Select
         ' expression.
         Dim _red_mjere() As DataRow = kGlavna.TablaMjere.Select("Naziv = '" & NazivMjera.Replace("'", "''") & "'")
         If _red_mjere.Length = 1 Then
             If _red_mjere(0)("XMLOznaka").ToString.Length > 0 Then
                 RedakArtikal("unitCode") = _red_mjere(0)("XMLOznaka")
-                OK = True
             Else
                 RedakArtikal("unitCode") = "H87"
             End If
         Else
             RedakArtikal("unitCode") = "H87"
         End If
-        Return OK
+        Return True
     End Function
 
     ''' <summary>

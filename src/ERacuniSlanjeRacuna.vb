@@ -205,18 +205,15 @@ Public Class ERacuniSlanjeRacuna
         Try
 
 
-            Dim FilterArtikliIDDokument As String = "IDDokument = " & RedakRacun.Item("IDDokument").ToString
             Dim redciArtikla() As DataRow
 
             ' Item and tax rows are linked to the document by IDDokument and sorted by RBR, so RBR
             ' fixes their order in the XML.
-            redciArtikla = _TablicaArtikli.Select(FilterArtikliIDDokument, "RBR")
+            redciArtikla = _TablicaArtikli.Select("IDDokument = " & RedakRacun.Item("IDDokument").ToString, "RBR")
             Dim redciPorezi() As DataRow
             redciPorezi = _TablicaPorezi.Select("IDDokument =" & RedakRacun.Item("IDDokument").ToString, "RBR")
 
-            Dim cErac As New ERacunRacun
-            strXml = cErac.DajXmlRacunInvoice(RedakRacun, redciArtikla, redciPorezi)
-            cErac = Nothing
+            strXml = New ERacunRacun().DajXmlRacunInvoice(RedakRacun, redciArtikla, redciPorezi)
 
 
             ' Empty XML means nothing is sent. The function then returns False without showing any
@@ -306,9 +303,7 @@ Public Class ERacuniSlanjeRacuna
 
         Try
 
-            Dim cErac As New ERacunGeneralDokument
-            strXml = cErac.DajXmlGeneralDocument(NAZIV_SENDER, OIB_SENDER, MAIL_SENDER, NAZIV_PRIMATELJ, OIB_PRIMATELJ, MAIL_PRIMATELJ, BROJ_RACUNA, DATUM_RACUNA, VRIJEME_RACUNA, FULL_FILE_NAME, _Privitci)
-            cErac = Nothing
+            strXml = New ERacunGeneralDokument().DajXmlGeneralDocument(NAZIV_SENDER, OIB_SENDER, MAIL_SENDER, NAZIV_PRIMATELJ, OIB_PRIMATELJ, MAIL_PRIMATELJ, BROJ_RACUNA, DATUM_RACUNA, VRIJEME_RACUNA, FULL_FILE_NAME, _Privitci)
 
 
             If strXml.Length > 0 Then
