@@ -879,8 +879,6 @@ Public Class ERacuni
         End Try
     End Function
 
-    Private xmlNodeAtt As XmlNode
-
     Public Function ObradiOutgoingInvoicesData(ByVal xmlNode As XmlNode) As Boolean
         Dim red As DataRow = Nothing
         ' Same duplicate check as in ObradiOutgoingDocumentsData, keyed by
@@ -905,7 +903,7 @@ Public Class ERacuni
             red("DatumObrade") = Now
             ' The first AttachedDocument is the main file. Any sibling nodes after it are extra
             ' attachments.
-            xmlNodeAtt = xmlNode("OutgoingInvoice")("AttachedDocumentEnvelope")("AttachedDocument")
+            Dim xmlNodeAtt As XmlNode = xmlNode("OutgoingInvoice")("AttachedDocumentEnvelope")("AttachedDocument")
 
             red("ElectronicID") = xmlNode("OutgoingInvoice")("ElectronicID").InnerText
 
@@ -974,11 +972,11 @@ Public Class ERacuni
     End Function
 
 
-    Private Function DajOIBPrimatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajOIBPrimatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_oib As String = String.Empty
         Try
-            If xmlNodeAtt1("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:CompanyID") IsNot Nothing Then
-                p_oib = xmlNodeAtt1("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
+            If xmlNodeAtt("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:CompanyID") IsNot Nothing Then
+                p_oib = xmlNodeAtt("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
             ElseIf xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty") IsNot Nothing Then
                 If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty")("cac:Party")("cac:PartyLegalEntity")("cbc:CompanyID") IsNot Nothing Then
                     p_oib = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty")("cac:Party")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
@@ -992,11 +990,11 @@ Public Class ERacuni
         Return p_oib
     End Function
 
-    Private Function DajOIBPosiljatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajOIBPosiljatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_oib As String = String.Empty
         Try
-            If xmlNodeAtt1("cac:SenderParty")("cac:PartyLegalEntity")("cbc:CompanyID") IsNot Nothing Then
-                p_oib = xmlNodeAtt1("cac:SenderParty")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
+            If xmlNodeAtt("cac:SenderParty")("cac:PartyLegalEntity")("cbc:CompanyID") IsNot Nothing Then
+                p_oib = xmlNodeAtt("cac:SenderParty")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
             ElseIf xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty") IsNot Nothing Then
                 If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party")("cac:PartyLegalEntity")("cbc:CompanyID") IsNot Nothing Then
                     p_oib = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
@@ -1010,7 +1008,7 @@ Public Class ERacuni
         Return p_oib
     End Function
 
-    Private Function DajNazivPosiljatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajNazivPosiljatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_naziv As String = String.Empty
         Try
             If xmlNodeAtt("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName") IsNot Nothing Then
@@ -1028,11 +1026,11 @@ Public Class ERacuni
         Return p_naziv
     End Function
 
-    Private Function DajNazivPrimatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajNazivPrimatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_naziv As String = String.Empty
         Try
-            If xmlNodeAtt1("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName") IsNot Nothing Then
-                p_naziv = xmlNodeAtt1("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
+            If xmlNodeAtt("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName") IsNot Nothing Then
+                p_naziv = xmlNodeAtt("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
             ElseIf xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty") IsNot Nothing Then
                 If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty")("cac:PartyName").FirstChild IsNot Nothing Then
                     p_naziv = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty")("cac:PartyName").FirstChild.InnerText
@@ -1047,7 +1045,7 @@ Public Class ERacuni
     End Function
 
 
-    Private Function DajMailPrimatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajMailPrimatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_mail As String = String.Empty
         Try
             If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty") IsNot Nothing Then
@@ -1067,7 +1065,7 @@ Public Class ERacuni
         Return p_mail
     End Function
 
-    Private Function DajMailPosiljatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajMailPosiljatelj(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_mail As String = String.Empty
         Try
             If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty") IsNot Nothing Then
@@ -1087,15 +1085,15 @@ Public Class ERacuni
         Return p_mail
     End Function
 
-    Private Function DajBrojRacuna(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajBrojRacuna(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_brojRacuna As String = String.Empty
         Try
             If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cbc:ID") IsNot Nothing Then
                 p_brojRacuna = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cbc:ID").InnerText
             ElseIf xmlNode("OutgoingInvoice")("SupplierInvoiceID") IsNot Nothing Then
                 p_brojRacuna = xmlNode("OutgoingInvoice")("SupplierInvoiceID").InnerText
-            ElseIf xmlNodeAtt1("cbc:ID") IsNot Nothing Then
-                p_brojRacuna = xmlNodeAtt1("cbc:ID").InnerText
+            ElseIf xmlNodeAtt("cbc:ID") IsNot Nothing Then
+                p_brojRacuna = xmlNodeAtt("cbc:ID").InnerText
             Else
                 p_brojRacuna = String.Empty
             End If
@@ -1105,13 +1103,13 @@ Public Class ERacuni
         Return p_brojRacuna
     End Function
 
-    Private Function DajDatumRacuna(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajDatumRacuna(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_data As String = String.Empty
         Try
             If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cbc:IssueDate") IsNot Nothing Then
                 p_data = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cbc:IssueDate").InnerText
-            ElseIf xmlNodeAtt1("cbc:IssueDate") IsNot Nothing Then
-                p_data = xmlNodeAtt1("cbc:IssueDate").InnerText
+            ElseIf xmlNodeAtt("cbc:IssueDate") IsNot Nothing Then
+                p_data = xmlNodeAtt("cbc:IssueDate").InnerText
             Else
                 p_data = String.Empty
             End If
@@ -1121,13 +1119,13 @@ Public Class ERacuni
         Return p_data
     End Function
 
-    Private Function DajVrijemeRacuna(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajVrijemeRacuna(ByVal xmlNode As XmlNode, ByVal xmlNodeAtt As XmlNode) As String
         Dim p_vrijeme As String = String.Empty
         Try
             If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cbc:IssueTime") IsNot Nothing Then
                 p_vrijeme = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cbc:IssueTime").InnerText
-            ElseIf xmlNodeAtt1("cbc:IssueTime") IsNot Nothing Then
-                p_vrijeme = xmlNodeAtt1("cbc:IssueTime").InnerText
+            ElseIf xmlNodeAtt("cbc:IssueTime") IsNot Nothing Then
+                p_vrijeme = xmlNodeAtt("cbc:IssueTime").InnerText
             Else
                 p_vrijeme = String.Empty
             End If
@@ -1137,11 +1135,11 @@ Public Class ERacuni
         Return p_vrijeme
     End Function
 
-    Private Function DajFileName(ByVal xmlNodeAtt1 As XmlNode) As String
+    Private Function DajFileName(ByVal xmlNodeAtt As XmlNode) As String
         Dim p_fileName As String = String.Empty
         Try
-            If xmlNodeAtt1("cac:Attachment").FirstChild.Attributes.GetNamedItem("filename") IsNot Nothing Then
-                p_fileName = xmlNodeAtt1("cac:Attachment").FirstChild.Attributes.GetNamedItem("filename").InnerText
+            If xmlNodeAtt("cac:Attachment").FirstChild.Attributes.GetNamedItem("filename") IsNot Nothing Then
+                p_fileName = xmlNodeAtt("cac:Attachment").FirstChild.Attributes.GetNamedItem("filename").InnerText
             Else
                 p_fileName = String.Empty
             End If
