@@ -778,12 +778,12 @@ Public Class ERacuni
 
             _row = _TablicaDokumenti.NewRow
 
-            Dim GeneralDocument As String = "GeneralDocument"
+            Dim ElementDokumenta As String = "GeneralDocument"
             ' The payload is under GeneralDocument or ResponseDocument. If neither is present, a
             ' message is shown and the lookups below throw, so no row is written.
-            If Not xmlNode.InnerXml.Contains(GeneralDocument) Then
-                GeneralDocument = "ResponseDocument"
-                If Not xmlNode.InnerXml.Contains(GeneralDocument) Then
+            If Not xmlNode.InnerXml.Contains(ElementDokumenta) Then
+                ElementDokumenta = "ResponseDocument"
+                If Not xmlNode.InnerXml.Contains(ElementDokumenta) Then
                     MsgBox("Nova vrsta")
                 End If
             End If
@@ -795,17 +795,17 @@ Public Class ERacuni
 
             _row("ElectronicID") = xmlNode("Receipt")("ElectronicID").InnerText
 
-            _row("NAZIV_SENDER") = xmlNode(GeneralDocument).FirstChild.FirstChild("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
+            _row("NAZIV_SENDER") = xmlNode(ElementDokumenta).FirstChild.FirstChild("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
             _row("OIB_SENDER") = xmlNode("Header")("Sender")("cbc:CompanyID").InnerText
             _row("MAIL_SENDER") = xmlNode("Header")("Sender")("cbc:ElectronicMail").InnerText
 
-            _row("NAZIV_PRIMATELJ") = xmlNode(GeneralDocument).FirstChild.FirstChild("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
-            _row("OIB_PRIMATELJ") = xmlNode(GeneralDocument).FirstChild.FirstChild("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
+            _row("NAZIV_PRIMATELJ") = xmlNode(ElementDokumenta).FirstChild.FirstChild("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
+            _row("OIB_PRIMATELJ") = xmlNode(ElementDokumenta).FirstChild.FirstChild("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
             _row("MAIL_PRIMATELJ") = xmlNode("Header")("Recipient")("cbc:ElectronicMail").InnerText
 
             _row("BROJ_RACUNA") = xmlNode("Header")("DocumentWorkflow")("DocumentID").InnerText
-            _row("DATUM_RACUNA") = xmlNode(GeneralDocument).FirstChild.FirstChild("cbc:IssueDate").InnerText
-            _row("VRIJEME_RACUNA") = xmlNode(GeneralDocument).FirstChild.FirstChild("cbc:IssueTime").InnerText
+            _row("DATUM_RACUNA") = xmlNode(ElementDokumenta).FirstChild.FirstChild("cbc:IssueDate").InnerText
+            _row("VRIJEME_RACUNA") = xmlNode(ElementDokumenta).FirstChild.FirstChild("cbc:IssueTime").InnerText
 
 
             ' The folder for this ElectronicID is emptied and created again, so downloading the
@@ -815,9 +815,9 @@ Public Class ERacuni
 
             ' Characters that are not valid in Windows file names are replaced with "_". For
             ' example, a/b:c.pdf becomes a_b_c.pdf. The file goes to IN\<ElectronicID>\.
-            _row("FILE_NAME") = PutDoRootDirektorija & "\IN\" & _row("ElectronicID").ToString & "/" & xmlNode(GeneralDocument).FirstChild.FirstChild("cac:Attachment").FirstChild.Attributes.GetNamedItem("filename").InnerText.Replace("/", "_").Replace("\", "_").Replace(":", "_").Replace("""", "_").Replace("|", "_").Replace("?", "_").Replace("*", "_")
+            _row("FILE_NAME") = PutDoRootDirektorija & "\IN\" & _row("ElectronicID").ToString & "/" & xmlNode(ElementDokumenta).FirstChild.FirstChild("cac:Attachment").FirstChild.Attributes.GetNamedItem("filename").InnerText.Replace("/", "_").Replace("\", "_").Replace(":", "_").Replace("""", "_").Replace("|", "_").Replace("?", "_").Replace("*", "_")
 
-            If Not NapraviDatoteku(xmlNode(GeneralDocument).FirstChild.FirstChild("cac:Attachment").FirstChild.InnerText, _row("FILE_NAME").ToString) Then
+            If Not NapraviDatoteku(xmlNode(ElementDokumenta).FirstChild.FirstChild("cac:Attachment").FirstChild.InnerText, _row("FILE_NAME").ToString) Then
                 Exit Function
             End If
             ' Only the bare file name is stored. The folder is always found again from
@@ -890,10 +890,10 @@ Public Class ERacuni
 
             red = _TablicaDokumenti.NewRow
 
-            Dim GeneralDocument As String = "OutgoingInvoicesData"
-            If Not xmlNode.InnerXml.Contains(GeneralDocument) Then
-                GeneralDocument = "ResponseDocument"
-                If Not xmlNode.InnerXml.Contains(GeneralDocument) Then
+            Dim ElementDokumenta As String = "OutgoingInvoicesData"
+            If Not xmlNode.InnerXml.Contains(ElementDokumenta) Then
+                ElementDokumenta = "ResponseDocument"
+                If Not xmlNode.InnerXml.Contains(ElementDokumenta) Then
                     MsgBox("Nova vrsta")
                 End If
             End If
